@@ -79,11 +79,10 @@ Public Class DWGSeparate_Commands
 
                         FileName = GetDesFileName(ThisDrawing, extent, FileNumber)
 
-                        ExportDWG(ThisDrawing, selSet, FRMDWGSeparate.TextBox1.Text & "\" & FileName & ".dwg")
+                        If ExportDWG(ThisDrawing, selSet, FRMDWGSeparate.TextBox1.Text & "\" & FileName & ".dwg") Then ExportCounter += 1
                         ' The set must be deleted so the next isExportDWG call can reuse the name
                         ' "RectEntity".
                         selSet.Delete()
-                        ExportCounter += 1
 
                     End If
                 Next
@@ -136,9 +135,8 @@ Public Class DWGSeparate_Commands
 
                         FileName = GetDesFileName(ThisDrawing, extent, FileNumber)
 
-                        ExportDWG(ThisDrawing, selSet, FRMDWGSeparate.TextBox1.Text & "\" & FileName & ".dwg")
+                        If ExportDWG(ThisDrawing, selSet, FRMDWGSeparate.TextBox1.Text & "\" & FileName & ".dwg") Then ExportCounter += 1
                         selSet.Delete()
-                        ExportCounter += 1
 
                     End If
                 Next
@@ -337,8 +335,11 @@ ErrHander:
 
             ' Here we just update all the bigfonts in our drawing
             For Each MyText As AcadTextStyle In ThisDrawing.TextStyles
-                If Not SHXIsExists(MyText.BigFontFile, ThisDrawing) Then
-                    MyText.BigFontFile = "gbcbig.shx"
+                If MyText.BigFontFile <> "" AndAlso Not SHXIsExists(MyText.BigFontFile, ThisDrawing) Then
+                    Try
+                        MyText.BigFontFile = "gbcbig.shx"
+                    Catch ex As System.Exception
+                    End Try
                 End If
             Next
             ' The regen makes the replaced big fonts take effect before the sheets are written
@@ -420,46 +421,48 @@ ErrHander:
         '''提取所有的根实体
 
         tr = db.TransactionManager.StartTransaction
+        Using tr
 
-        bt = tr.GetObject(db.BlockTableId, OpenMode.ForRead)
-        msObjId = bt(BlockTableRecord.ModelSpace)
-        ms = tr.GetObject(msObjId, OpenMode.ForRead)
-
-
-        topLevelExtents.Clear()
-        For Each objId As ObjectId In ms
-            Dim ent As Entity = CType(tr.GetObject(objId, OpenMode.ForRead), Entity)
-
-            AddBoxInList(ent)
-        Next
+            bt = tr.GetObject(db.BlockTableId, OpenMode.ForRead)
+            msObjId = bt(BlockTableRecord.ModelSpace)
+            ms = tr.GetObject(msObjId, OpenMode.ForRead)
 
 
-        Dim temp As List(Of IEnvelope)
-        ' Boxes with zero width or zero height, such as straight horizontal or vertical lines, are
-        ' dropped.
-        temp = (From x In topLevelExtents Where (x.MinX <> x.MaxX And x.MinY <> x.MaxY)).ToList
+            topLevelExtents.Clear()
+            For Each objId As ObjectId In ms
+                Dim ent As Entity = CType(tr.GetObject(objId, OpenMode.ForRead), Entity)
 
-        topLevelExtents.Clear()
-
-        Dim FlagCanAdd As Boolean
-
-        ' Only boxes that no other box contains are kept as sheets. This compares every pair.
-        For i As Integer = 0 To temp.Count - 1
-            FlagCanAdd = False
-            For j As Integer = 0 To temp.Count - 1
-                If i <> j Then
-                    If temp.Item(j).Contains(temp.Item(i)) Then ''''如果已经包含的话
-                        FlagCanAdd = True
-                        Exit For
-                    End If
-                End If
+                AddBoxInList(ent)
             Next
-            If FlagCanAdd = False Then topLevelExtents.Add(temp.Item(i))
 
-        Next
 
-        '''结束Transaction
-        tr.Commit()
+            Dim temp As List(Of IEnvelope)
+            ' Boxes with zero width or zero height, such as straight horizontal or vertical lines, are
+            ' dropped.
+            temp = (From x In topLevelExtents Where (x.MinX <> x.MaxX And x.MinY <> x.MaxY)).ToList
+
+            topLevelExtents.Clear()
+
+            Dim FlagCanAdd As Boolean
+
+            ' Only boxes that no other box contains are kept as sheets. This compares every pair.
+            For i As Integer = 0 To temp.Count - 1
+                FlagCanAdd = False
+                For j As Integer = 0 To temp.Count - 1
+                    If i <> j Then
+                        If temp.Item(j).Contains(temp.Item(i)) Then ''''如果已经包含的话
+                            FlagCanAdd = True
+                            Exit For
+                        End If
+                    End If
+                Next
+                If FlagCanAdd = False Then topLevelExtents.Add(temp.Item(i))
+
+            Next
+
+            '''结束Transaction
+            tr.Commit()
+        End Using
 
         Return True
 

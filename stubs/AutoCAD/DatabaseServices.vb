@@ -34,11 +34,16 @@ Namespace Autodesk.AutoCAD.DatabaseServices
     End Class
 
     Public Class Transaction
+        Implements IDisposable
+
         Public Function GetObject(ByVal id As ObjectId, ByVal mode As OpenMode) As Object
             Return id.Target
         End Function
 
         Public Sub Commit()
+        End Sub
+
+        Public Sub Dispose() Implements IDisposable.Dispose
         End Sub
     End Class
 
