@@ -171,15 +171,15 @@ Public Class DWGSeparate_Commands
     ''' </summary>
 
 
-    Dim num As Integer = 0
+    Dim CallCount As Integer = 0
     Private Function GetRightFlag() As Integer
 
         ' The update check runs only on the first call on this instance.
-        If num = 0 Then
+        If CallCount = 0 Then
 
             CheckForUpdate()
 
-            num = num + 1
+            CallCount = CallCount + 1
         End If
         '新增系统角色
         Dim iRole As Integer = -1
@@ -233,7 +233,7 @@ Public Class DWGSeparate_Commands
 
 
         ' Any failure here makes the region count as not exportable, and ents is left untouched.
-        On Error GoTo ErrHander
+        On Error GoTo ErrHandler
 
         Dim lowerleft(0 To 2) As Double
         Dim upperright(0 To 2) As Double
@@ -283,7 +283,7 @@ Public Class DWGSeparate_Commands
 
         Return False
 
-ErrHander:
+ErrHandler:
 
 
         Return False
@@ -296,7 +296,7 @@ ErrHander:
 
         Try
 
-            Dim FileNumNumber As Integer = 1
+            Dim CopyNumber As Integer = 1
             Dim TestFileName As String = FileName
 
             '''如果文件名重复
@@ -305,10 +305,10 @@ ErrHander:
 
                 ' The suffix goes before ".dwg" and is always built from the original name:
                 ' "A_001.dwg" becomes "A_001(1).dwg", then "A_001(2).dwg".
-                TestFileName = FileName.Insert(FileName.Length - 4, "(" & FileNumNumber.ToString & ")")
+                TestFileName = FileName.Insert(FileName.Length - 4, "(" & CopyNumber.ToString & ")")
 
 
-                FileNumNumber += 1
+                CopyNumber += 1
 
             Loop
 
@@ -443,20 +443,20 @@ ErrHander:
 
             topLevelExtents.Clear()
 
-            Dim FlagCanAdd As Boolean
+            Dim IsContained As Boolean
 
             ' Only boxes that no other box contains are kept as sheets. This compares every pair.
             For i As Integer = 0 To temp.Count - 1
-                FlagCanAdd = False
+                IsContained = False
                 For j As Integer = 0 To temp.Count - 1
                     If i <> j Then
                         If temp.Item(j).Contains(temp.Item(i)) Then ''''如果已经包含的话
-                            FlagCanAdd = True
+                            IsContained = True
                             Exit For
                         End If
                     End If
                 Next
-                If FlagCanAdd = False Then topLevelExtents.Add(temp.Item(i))
+                If IsContained = False Then topLevelExtents.Add(temp.Item(i))
 
             Next
 
@@ -476,18 +476,18 @@ ErrHander:
 
         If ent Is Nothing Then Return True
 
-        Dim FlagValue As Boolean = False
+        Dim CanAddBox As Boolean = False
 
         ' Later checks override earlier ones. Arc is a Curve, so its exclusion must come after the
         ' Curve check.
-        If TypeOf ent Is Autodesk.AutoCAD.DatabaseServices.BlockReference Then FlagValue = False
-        If TypeOf ent Is Curve Then FlagValue = True
-        If TypeOf ent Is Autodesk.AutoCAD.DatabaseServices.Leader Then FlagValue = False
-        If TypeOf ent Is Autodesk.AutoCAD.DatabaseServices.Polyline3d Then FlagValue = False
-        If TypeOf ent Is Arc Then FlagValue = False
+        If TypeOf ent Is Autodesk.AutoCAD.DatabaseServices.BlockReference Then CanAddBox = False
+        If TypeOf ent Is Curve Then CanAddBox = True
+        If TypeOf ent Is Autodesk.AutoCAD.DatabaseServices.Leader Then CanAddBox = False
+        If TypeOf ent Is Autodesk.AutoCAD.DatabaseServices.Polyline3d Then CanAddBox = False
+        If TypeOf ent Is Arc Then CanAddBox = False
 
 
-        If FlagValue = True Then
+        If CanAddBox = True Then
 
             Try
 
@@ -561,12 +561,12 @@ ErrHander:
 
         Dim paths As String
         paths = IO.Path.GetDirectoryName(System.Reflection.Assembly.GetExecutingAssembly.Location)
-        Dim XMList As String = "BRAVETIXVersion.xml"
+        Dim VersionXML As String = "BRAVETIXVersion.xml"
         Dim UpdateEXE As String = "\BRAVETIXAutoUpdate.exe"
         Dim updateButtonName As String = "更新"
         Dim updateMSG As String = "当前程序已经有新版本，更新前请将当前窗口中的文件进行保存。点击确定进行更新？"
 
-        CheckVersionFunc.CheckVersionForUpdate(paths, XMList, UpdateEXE, updateButtonName, updateMSG)
+        CheckVersionFunc.CheckVersionForUpdate(paths, VersionXML, UpdateEXE, updateButtonName, updateMSG)
 
     End Sub
 
