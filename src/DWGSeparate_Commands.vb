@@ -30,7 +30,6 @@ Public Class DWGSeparate_Commands
 
 
 
-        Dim AcadAPP As AcadApplication = Application.AcadApplication
 
         If RightNumber = 0 Then
 
@@ -58,7 +57,7 @@ Public Class DWGSeparate_Commands
 
                 ' Each drawing is opened read-only and closed without saving, so the source files
                 ' are never changed.
-                WorkingDoc = Application.DocumentManager.Open(CStr(FRMDWGSeparate.ListBox1.Items(i)), True)
+                WorkingDoc = Application.DocumentManager.Open(FRMDWGSeparate.ListBox1.Items(i), True)
                 ThisDrawing = WorkingDoc.AcadDocument
 
                 ' The crossing selections later only catch objects inside the current view, so the
@@ -119,7 +118,7 @@ Public Class DWGSeparate_Commands
 
             For i As Integer = 0 To FRMDWGSeparate.ListBox1.Items.Count - 1
 
-                WorkingDoc = Application.DocumentManager.Open(CStr(FRMDWGSeparate.ListBox1.Items(i)), True)
+                WorkingDoc = Application.DocumentManager.Open(FRMDWGSeparate.ListBox1.Items(i), True)
                 ThisDrawing = WorkingDoc.AcadDocument
 
 
@@ -430,7 +429,7 @@ ErrHandler:
 
             topLevelExtents.Clear()
             For Each objId As ObjectId In ms
-                Dim ent As Entity = CType(tr.GetObject(objId, OpenMode.ForRead), Entity)
+                Dim ent As Entity = tr.GetObject(objId, OpenMode.ForRead)
 
                 AddBoxInList(ent)
             Next
